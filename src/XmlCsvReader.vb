@@ -113,6 +113,21 @@ Partial Public Class XmlCsvReader
 		End Get
 	End Property
 
+	Public Overrides ReadOnly Property Value() As String
+		Get
+			' Outside Interactive there is no current row, so there is no value to report.
+			If m_readState <> ReadState.Interactive Then
+				Return Nothing
+			End If
+			
+			' An attribute gives its column text, the row element the whole line as read.
+			If NodeType = XmlNodeType.Attribute Then
+				Return GetAttribute(m_currentAttributeIndex)
+			End If
+			Return m_currentLine
+		End Get
+	End Property
+
    Public Overrides ReadOnly Property LocalName() As String
      Get
        ' no need to handle namespaces or prefixes so just return Name
