@@ -304,6 +304,7 @@ Partial Public Class XmlCsvReader
 
      ' un-populate data from previous reading
 		m_tokenValues.Clear()
+		m_currentAttributeIndex = -1
 		
      ' split the line by the comma characters and then loop through collecting
      ' the column values into the collection

@@ -87,6 +87,21 @@ Public Class XmlCsvReaderTests
 	End Sub
 
 	<Fact>
+	Public Sub UsualLoopSeesEveryRowAndColumn()
+		Dim r As New XmlCsvReader(Csv("a,b,c", "1,2,3", "x"))
+		Dim seen As New List(Of String)
+		While r.Read()
+			seen.Add(r.NodeType.ToString() & " " & r.Name)
+			While r.MoveToNextAttribute()
+				seen.Add(r.Name & "=" & r.Value)
+			End While
+		End While
+		Assert.Equal({"Element row", "col0=a", "col1=b", "col2=c",
+			"Element row", "col0=1", "col1=2", "col2=3",
+			"Element row", "col0=x"}, seen)
+	End Sub
+
+	<Fact>
 	Public Sub ReadsColumnValuesDirectly()
 		Dim r As New XmlCsvReader(Csv("name,age", "Ann,31"), True)
 		r.Read()
