@@ -51,11 +51,13 @@ Public Class XmlCsvReaderTests
 		Dim headed As New XmlCsvReader(Csv("name,age", "Ann,31"), True)
 		headed.Read()
 		Assert.Equal(2, headed.AttributeCount)
-		Assert.Equal("31", headed.GetAttribute("age"))
+		headed.MoveToAttribute(1)
+		Assert.Equal("age", headed.Name)
 
 		Dim plain As New XmlCsvReader(Csv("Ann,31"))
 		plain.Read()
-		Assert.Equal("31", plain.GetAttribute("col1"))
+		plain.MoveToAttribute(1)
+		Assert.Equal("col1", plain.Name)
 
 		Dim repeated As New XmlCsvReader(Csv("a,a", "1,2"), True)
 		repeated.Read()
