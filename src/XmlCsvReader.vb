@@ -189,7 +189,7 @@ Partial Public Class XmlCsvReader
 
 	Public Overrides ReadOnly Property Item(name As String) As String
 		Get
-			Return m_tokenValues.Item(name).ToString()
+			Return m_tokenValues.Item(name)
 		End Get
 	End Property
 
@@ -313,9 +313,9 @@ Partial Public Class XmlCsvReader
 		
 		For i = 0 To data.Length - 1
 			Dim colName As String = ""
-			If m_hasColumnHeaders = True Then
-				' Column i takes the header entry at position i, so each data row is expected
-				' to have no more fields than the header line.
+			If m_hasColumnHeaders = True AndAlso i < m_headerValues.Length Then
+				' Column i takes the header entry at position i. A field past the end of the
+				' header line is named with the column prefix, as without headers.
 				colName = m_headerValues(i).ToString()
 			Else
          ' use custom column prefix
@@ -377,7 +377,7 @@ Partial Public Class XmlCsvReader
 		If m_readState <> ReadState.Interactive Then
 			Return Nothing
 		End If
-		Return m_tokenValues.Item(name).ToString
+		Return m_tokenValues.Item(name)
 	End Function
 
 	Public Overrides Sub MoveToAttribute(i As Integer)
@@ -437,10 +437,10 @@ Partial Public Class XmlCsvReader
      ' Enumerating a NameValueCollection yields its keys, so attrName is a column name and the
      ' value is looked up by that key.
      For Each attrName In m_tokenValues
-       toReturn.Append(attrName)
+       toReturn.Append(XmlConvert.EncodeLocalName(attrName.ToString))
        toReturn.Append("=")
        toReturn.Append(Me.QuoteChar)
-       toReturn.Append(m_tokenValues.Item(attrName.ToString).ToString)
+       toReturn.Append(System.Security.SecurityElement.Escape(m_tokenValues.Item(attrName.ToString).ToString))
        toReturn.Append(Me.QuoteChar)
        toReturn.Append(" ")
      Next

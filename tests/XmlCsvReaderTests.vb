@@ -63,6 +63,10 @@ Public Class XmlCsvReaderTests
 		repeated.Read()
 		Assert.Equal(1, repeated.AttributeCount)
 		Assert.Equal("1,2", repeated.GetAttribute("a"))
+
+		Dim wide As New XmlCsvReader(Csv("a,b", "1,2,3"), True)
+		wide.Read()
+		Assert.Equal("3", wide.GetAttribute("col2"))
 	End Sub
 
 	<Fact>
@@ -113,6 +117,8 @@ Public Class XmlCsvReaderTests
 		Assert.Equal("Ann", r.Item(0))
 		Assert.Equal("Ann", r("name"))
 		Assert.Equal("31", r.Item("age"))
+		Assert.Null(r.GetAttribute("email"))
+		Assert.Null(r("email"))
 	End Sub
 
 	<Fact>
@@ -133,6 +139,13 @@ Public Class XmlCsvReaderTests
 		r.MoveToAttribute(1)
 		Assert.Equal("<row name=""Ann"" age=""31"" />", r.ReadOuterXml())
 		Assert.Equal("age", r.Name)
+
+		Dim marked As New XmlCsvReader(Csv("first name,note", "Ann,""x"" & <y>"), True)
+		marked.Read()
+		Dim doc As New XmlDocument()
+		doc.LoadXml(marked.ReadOuterXml())
+		Assert.Equal("Ann", doc.DocumentElement.GetAttribute(XmlConvert.EncodeLocalName("first name")))
+		Assert.Equal("""x"" & <y>", doc.DocumentElement.GetAttribute("note"))
 	End Sub
 
 	<Fact>
