@@ -104,7 +104,7 @@ Partial Public Class XmlCsvReader
          Case XmlNodeType.Attribute
            ' Attribute names are taken by position from the collection keys, in the order they
            ' were first added.
-           toReturn = m_tokenValues.Keys.Item(m_currentAttributeIndex).ToString()
+           toReturn = m_tokenValues.Keys.Item(m_currentAttributeIndex)
          Case XmlNodeType.Element
            toReturn = CsvRowName
        End Select
@@ -183,7 +183,7 @@ Partial Public Class XmlCsvReader
 
 	Public Overrides ReadOnly Property Item(i As Integer) As String
 		Get
-			Return m_tokenValues.Item(i).ToString()
+			Return m_tokenValues.Item(i)
 		End Get
 	End Property
 
@@ -316,7 +316,7 @@ Partial Public Class XmlCsvReader
 			If m_hasColumnHeaders = True AndAlso i < m_headerValues.Length Then
 				' Column i takes the header entry at position i. A field past the end of the
 				' header line is named with the column prefix, as without headers.
-				colName = m_headerValues(i).ToString()
+				colName = m_headerValues(i)
 			Else
          ' use custom column prefix
 				colName = CsvColumnPrefix & i.ToString()
@@ -370,7 +370,7 @@ Partial Public Class XmlCsvReader
 		If m_readState <> ReadState.Interactive Then
 			Return Nothing
 		End If
-		Return m_tokenValues.Item(i).ToString
+		Return m_tokenValues.Item(i)
 	End Function
 
 	Public Overrides Function GetAttribute(name As String) As String
@@ -395,7 +395,7 @@ Partial Public Class XmlCsvReader
 
      ' get the index of the attribute with the specified name if it exists
      For i As Integer = 0 To AttributeCount - 1
-       If m_tokenValues.Keys.Item(i).ToString() = name Then
+       If m_tokenValues.Keys.Item(i) = name Then
          m_currentAttributeIndex = i
          Return True
        End If
@@ -428,7 +428,7 @@ Partial Public Class XmlCsvReader
      End If
 
      Dim toReturn As New StringBuilder("")
-     Dim attrName As Object
+     Dim attrName As String
 
      toReturn.Append("<")
      toReturn.Append(CsvRowName)
@@ -437,10 +437,10 @@ Partial Public Class XmlCsvReader
      ' Enumerating a NameValueCollection yields its keys, so attrName is a column name and the
      ' value is looked up by that key.
      For Each attrName In m_tokenValues
-       toReturn.Append(XmlConvert.EncodeLocalName(attrName.ToString))
+       toReturn.Append(XmlConvert.EncodeLocalName(attrName))
        toReturn.Append("=")
        toReturn.Append(Me.QuoteChar)
-       toReturn.Append(System.Security.SecurityElement.Escape(m_tokenValues.Item(attrName.ToString).ToString))
+       toReturn.Append(System.Security.SecurityElement.Escape(m_tokenValues.Item(attrName)))
        toReturn.Append(Me.QuoteChar)
        toReturn.Append(" ")
      Next
